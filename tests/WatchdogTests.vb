@@ -70,22 +70,19 @@ Public Class WatchdogTests
     End Sub
 
     <Fact>
-    Public Sub PassStartsOneEngineWithSvc()
+    Public Sub PassStartsOneEngineWithSvcAndTheDebugEngineInDebugLogMode()
         Place("MikroBill_core.exe")
         Place("MikroBill_core_dbg.exe")
         My.Computer.Registry.SetValue(Key, "DebugLogMode", 0)
         Pass()
         Assert.True(Until(Function() Running("MikroBill_core.exe").Length = 1))
-        Assert.Contains("/svc", IO.File.ReadAllText("/proc/" & Running("MikroBill_core.exe")(0).Id & "/cmdline"))
+        Dim engine = Running("MikroBill_core.exe")(0)
+        Assert.Contains("/svc", IO.File.ReadAllText("/proc/" & engine.Id & "/cmdline"))
         Pass()
         Threading.Thread.Sleep(1000)
         Assert.Single(Running("MikroBill_core.exe", "MikroBill_core_dbg.exe"))
-    End Sub
-
-    <Fact>
-    Public Sub DebugLogModeStartsTheDebugEngine()
-        Place("MikroBill_core.exe")
-        Place("MikroBill_core_dbg.exe")
+        engine.Kill()
+        engine.WaitForExit()
         My.Computer.Registry.SetValue(Key, "DebugLogMode", 1)
         Pass()
         Assert.True(Until(Function() Running("MikroBill_core_dbg.exe").Length = 1))

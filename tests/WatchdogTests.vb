@@ -10,7 +10,7 @@ Public Class WatchdogTests
     Private ReadOnly Watchdog As New Timer2()
 
     Public Sub New()
-        ' A Windows folder of the test's own, with the "FOLDER\" link that env.sh explains.
+        ' A Windows folder of the test's own, with the "FOLDER\" link that the service's working folder needs (README, Stand-ins).
         IO.Directory.CreateDirectory(Dir)
         Process.Start("ln", "-s " & Dir & " '" & Dir & "\'").WaitForExit()
         Environment.SetEnvironmentVariable("windir", Dir)

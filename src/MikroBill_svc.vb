@@ -15,6 +15,7 @@ Public Class MikroBill_svc
     Protected Overrides Sub OnStop()
         On Error Resume Next
         System.Diagnostics.EventLog.WriteEntry("MikroBILL 2 now shuting down", "MikroBILL 2 now shuting down")
+        aTimer.Enabled = False
         BG_worker = Nothing
     End Sub
 

@@ -13,11 +13,11 @@ Public Class Timer2
 
     Public Sub OnTimedEvent(ByVal source As Object, ByVal e As System.Timers.ElapsedEventArgs)
         On Error Resume Next
-        Dim RunningOnX86 As Boolean
+        Dim BillConsoleInitialized As Boolean
         Dim BillConsole_is_online As Boolean
         Dim BillConsoleStartTime As DateTime
-        Dim BillConsoleKill As Boolean
-        Dim Console_path As String
+        Dim BillCore_is_online As Boolean
+        Dim Core_path As String
         Dim DebugLogMode As Boolean
 
         Dim allProcessList() As Process = Process.GetProcesses
@@ -26,24 +26,24 @@ Public Class Timer2
         If (IsNothing(allProcessList)) Then Exit Sub
 
         BillConsole_is_online = False
-        BillConsoleKill = False
-        RunningOnX86 = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\MikroBILL", "BillConsoleInitialized", True)
+        BillCore_is_online = False
+        BillConsoleInitialized = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\MikroBILL", "BillConsoleInitialized", True)
 
         For Each Proc As Process In allProcessList
-            Dim P_name As String = ""
+            Dim P_path As String = ""
 
-            P_name = GetProcessPath2(Proc)
+            P_path = GetProcessPath2(Proc)
 
-            If (IsNothing(P_name)) Then Continue For
-            Dim ename = P_name.ToUpper
+            If (IsNothing(P_path)) Then Continue For
+            Dim ename = P_path.ToUpper
 
             If (ename.Contains("\MIKROBILL.EXE") = True) Then BillConsole_is_online = True
 
             ' The first engine copy seen survives and every later one is killed, so enumeration
             ' order picks the survivor.
             If (ename.Contains("\MIKROBILL_CORE.EXE") Or ename.Contains("\MIKROBILL_CORE_DBG.EXE")) Then
-                If (BillConsoleKill) Then Proc.Kill()
-                BillConsoleKill = True
+                If (BillCore_is_online) Then Proc.Kill()
+                BillCore_is_online = True
             End If
         Next
 
@@ -55,7 +55,7 @@ Public Class Timer2
 
         ' The start time is stored once while console and engine both run, and reset to 0 on any
         ' other tick.
-        If (BillConsole_is_online = True And BillConsoleKill = True) Then
+        If (BillConsole_is_online = True And BillCore_is_online = True) Then
             If BillConsoleStartTime = Nothing Then
                 My.Computer.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\MikroBILL", "BillConsoleStartTime", DateToBinary(Now))
                 BillConsoleStartTime = Now
@@ -69,16 +69,16 @@ Public Class Timer2
 
         ' Starts the engine only when neither console nor engine runs. A missing file is simply
         ' retried on the next tick.
-        If (BillConsole_is_online = False And BillConsoleKill = False) Then
+        If (BillConsole_is_online = False And BillCore_is_online = False) Then
             WinDir = Environ("windir") & "\"
             If (IsNothing(WinDir)) Then WinDir = "c:\windows\"
-            Console_path = WinDir & "MikroBill_core.exe"
+            Core_path = WinDir & "MikroBill_core.exe"
 
             DebugLogMode = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\MikroBILL", "DebugLogMode", 0)
-            If (DebugLogMode = True) Then Console_path = WinDir & "MikroBill_core_dbg.exe"
+            If (DebugLogMode = True) Then Core_path = WinDir & "MikroBill_core_dbg.exe"
 
-            If (System.IO.File.Exists(Console_path)) Then
-                Dim termstartinfo = New ProcessStartInfo(Console_path, "/svc") With {
+            If (System.IO.File.Exists(Core_path)) Then
+                Dim termstartinfo = New ProcessStartInfo(Core_path, "/svc") With {
                             .UseShellExecute = False,
                             .WorkingDirectory = WinDir,
                             .WindowStyle = ProcessWindowStyle.Hidden}

@@ -30,9 +30,7 @@ Public Class Timer2
         BillConsoleInitialized = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\MikroBILL", "BillConsoleInitialized", True)
 
         For Each Proc As Process In allProcessList
-            Dim P_path As String = ""
-
-            P_path = GetProcessPath2(Proc)
+            Dim P_path As String = GetProcessPath2(Proc)
 
             If (IsNothing(P_path)) Then Continue For
             Dim ename = P_path.ToUpper
@@ -90,7 +88,6 @@ Public Class Timer2
         allProcessList = Nothing
     End Sub
 
-    <STAThread()>
     Friend Function DateToBinary(ByVal MyData As Date) As Int64
         ' Whole seconds since Date.MinValue, rounded by CLng. For example, 0001-01-02 00:00 gives
         ' 86400.
@@ -98,7 +95,6 @@ Public Class Timer2
     End Function
 
 
-    <STAThread()>
     Friend Function DateFromBinary(ByVal MyData As Int64) As Date
         If Not MyData = 315537897600 Then
             DateFromBinary = Date.MinValue.AddSeconds(MyData)
